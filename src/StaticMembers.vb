@@ -1,0 +1,38 @@
+Option Explicit On
+
+Friend Class StaticMembers
+
+    Protected Friend Shared ExcelApp1 As Object
+    Protected Friend Shared ExcelApp2 As Object
+    Protected Friend Shared pFilename As String
+
+    Protected Friend Shared Sub PrintOut(ByVal iPrinter As String, ByVal iInstance As BexExcelPrecDll)
+
+        Try
+
+            Select Case iInstance.Instancenr
+                Case 1
+                    ExcelApp1.run(iInstance.FileName & "!SAPBExonBeforePrint")
+                Case 2
+                    ExcelApp2.run(iInstance.FileName & "!SAPBExonBeforePrint")
+            End Select
+
+        Catch ex As Exception
+        End Try
+
+        Dim lPrinter As String = """" & Replace(iPrinter, """", "") & """"
+
+        Shell("rundll32 printui.dll,PrintUIEntry /in /n " & lPrinter & " /Q", AppWinStyle.MinimizedFocus, True)
+        Shell("rundll32 printui.dll,PrintUIEntry /y /n " & lPrinter & " /Q", AppWinStyle.MinimizedFocus, True)
+
+        Select Case iInstance.Instancenr
+            Case 1
+                ExcelApp1.ActiveWorkbook.PrintOut()
+            Case 2
+                ExcelApp2.ActiveWorkbook.PrintOut()
+        End Select
+
+        Shell("rundll32 printui.dll,PrintUIEntry /dn /n " & lPrinter & " /Q", AppWinStyle.MinimizedFocus, True)
+    End Sub
+
+End Class
