@@ -29,7 +29,7 @@ Public Class BExPrecCommandPrint
 
     Public Sub Run() Implements com.sap.bi.et.precalculation.BExPrecInstance.IBexPrecCommand.Run
         If pPrinter Is Nothing Then Exit Sub
-        StaticMembers.PrintOut(pPrinter, CType(pinstance.ExcelApp, BexExcelPrecDll))
+        StaticMembers.PrintOut(pPrinter, pinstance)
     End Sub
 
     Public ReadOnly Property GetRunMode() As com.sap.bi.et.precalculation.BExPrecInstance.IBexPrecCommand.RunMode Implements com.sap.bi.et.precalculation.BExPrecInstance.IBexPrecCommand.GetRunMode

@@ -182,7 +182,7 @@ Public Class BexExcelPrecDll
                 ' The print is outside any Try, so its errors leave StartCalc. The name built here
                 ' matches the one DeleteFile removes for type "S": the last three characters of
                 ' the file name are replaced by "ps", so SAPBEXPREC42.xls gives SAPBEXPREC42.ps.
-                ExcelApp.ActiveWorkbook.PrintOut(, , , , iPrinter, True, False, False, pPath & Microsoft.VisualBasic.Left(StaticMembers.pFilename, Microsoft.VisualBasic.Len(StaticMembers.pFilename) - 3) & "ps")
+                ExcelApp.ActiveWorkbook.PrintOut(, , , , iPrinter, True, False, pPath & Microsoft.VisualBasic.Left(StaticMembers.pFilename, Microsoft.VisualBasic.Len(StaticMembers.pFilename) - 3) & "ps")
         End Select
 
         Trace.WriteLine("BExExcelPrecDll.StartCalc - Closing of workbook")

@@ -12,9 +12,9 @@ Friend Class StaticMembers
 
             Select Case iInstance.Instancenr
                 Case 1
-                    ExcelApp1.run(iInstance.FileName & "!SAPBExonBeforePrint")
+                    ExcelApp1.run(pFilename & "!SAPBExonBeforePrint")
                 Case 2
-                    ExcelApp2.run(iInstance.FileName & "!SAPBExonBeforePrint")
+                    ExcelApp2.run(pFilename & "!SAPBExonBeforePrint")
             End Select
 
         Catch ex As Exception
