@@ -150,8 +150,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Commands_RunInNumberOrder()
-        Dim lLines As List(Of String) = Precalculate("CMD_10", "SET_FOOTER", "FOOTER_LEFT_10", "F", "CMD_2", "SET_HEADER", "HEADER_LEFT_2", "H").ToList()
-        Assert.True(lLines.IndexOf("Header: H |  | ") < lLines.IndexOf("Footer: F |  | "))
+        Assert.Equal({"Header: H |  | ", "Footer: F |  | "}, Precalculate("CMD_10", "SET_FOOTER", "FOOTER_LEFT_10", "F", "CMD_2", "SET_HEADER", "HEADER_LEFT_2", "H").Skip(3))
     End Sub
 
     <Fact>
