@@ -19,9 +19,10 @@ Module Example
             End If
         Next
 
+        Dim lStubs As String = Path.GetFullPath("stubs") & "/"
         Dim lPrec As New BexExcelPrecDll(1)
         AddHandler lPrec.TraceStep, Sub(iNo, iClass, iMessage, iParams) Console.WriteLine("TraceStep " & iNo & " " & iClass & ": " & iMessage & " " & String.Join(", ", iParams))
-        lPrec.InitConnection("000", Environment.UserName, "sapgw00", "localhost", "1", Path.GetFullPath("stubs") & "/", If(iArgs(3) = "new", "X", ""))
+        lPrec.InitConnection("000", Environment.UserName, "sapgw00", "localhost", "1", lStubs, If(iArgs(3) = "new", "X", ""))
         Dim lFile As String = lPrec.FileName()
         File.Copy(iArgs(0), lFile)
         If iArgs(2) = "X" Then
@@ -29,7 +30,7 @@ Module Example
             lPrec.DeleteFile()
             Return
         End If
-        lPrec.Calculate(lFile, iArgs(2), 0, Path.GetFullPath("stubs") & "/", lProperties, NewTable(), iArgs(4), iArgs(5), lVariables)
+        lPrec.Calculate(lFile, iArgs(2), 0, lStubs, lProperties, NewTable(), iArgs(4), iArgs(5), lVariables)
         If iArgs(2) = "S" Then File.Copy(Left(lFile, Len(lFile) - 3) & "ps", Path.ChangeExtension(iArgs(1), "ps"), True)
         File.WriteAllBytes(iArgs(1), lPrec.GetBytes)
     End Sub

@@ -22,7 +22,7 @@ Public Class Application
     ''' <summary>Runs "Book!Macro"; Book must be an open workbook, in any case.</summary>
     Public Function Run(ByVal Macro As String, ParamArray Args() As Object) As Object
         Dim lParts() As String = Macro.Split("!"c)
-        If Not Workbooks.IsOpen(lParts(0)) Then Throw New COMException("Cannot run the macro '" & Macro & "'.")
+        If Workbooks.Find(lParts(0)) Is Nothing Then Throw New COMException("Cannot run the macro '" & Macro & "'.")
         Select Case lParts(1).ToLowerInvariant()
             Case "getpid"
                 Return pProcess.Id

@@ -6,8 +6,9 @@ Public Class Workbooks
 
     Default Public ReadOnly Property Item(ByVal Name As String) As Workbook
         Get
-            If Not IsOpen(Name) Then Throw New COMException("Subscript out of range")
-            Return pBooks.Find(Function(iBook) String.Equals(iBook.Name, Name, StringComparison.OrdinalIgnoreCase))
+            Dim lBook As Workbook = Find(Name)
+            If lBook Is Nothing Then Throw New COMException("Subscript out of range")
+            Return lBook
         End Get
     End Property
 
@@ -23,8 +24,9 @@ Public Class Workbooks
         Active = Nothing
     End Sub
 
-    Friend Function IsOpen(ByVal Name As String) As Boolean
-        Return pBooks.Exists(Function(iBook) String.Equals(iBook.Name, Name, StringComparison.OrdinalIgnoreCase))
+    ''' <summary>The open workbook of that name, in any case, or Nothing.</summary>
+    Friend Function Find(ByVal Name As String) As Workbook
+        Return pBooks.Find(Function(iBook) String.Equals(iBook.Name, Name, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Friend Sub Remove(ByVal Book As Workbook)
