@@ -2,7 +2,13 @@
 Public Class Workbooks
 
     Private ReadOnly pBooks As New List(Of Workbook)
-    Friend Property Active As Workbook
+
+    ''' <summary>The workbook opened last of those still open, or Nothing.</summary>
+    Friend ReadOnly Property Active As Workbook
+        Get
+            Return pBooks.LastOrDefault()
+        End Get
+    End Property
 
     Default Public ReadOnly Property Item(ByVal Name As String) As Workbook
         Get
@@ -14,14 +20,12 @@ Public Class Workbooks
 
     ''' <summary>Reads the file, so a missing one throws, and makes it the active workbook.</summary>
     Public Function Open(ByVal FileName As String) As Workbook
-        Active = New Workbook(Me, FileName)
-        pBooks.Add(Active)
+        pBooks.Add(New Workbook(Me, FileName))
         Return Active
     End Function
 
     Public Sub Close()
         pBooks.Clear()
-        Active = Nothing
     End Sub
 
     ''' <summary>The open workbook of that name, in any case, or Nothing.</summary>
@@ -31,7 +35,6 @@ Public Class Workbooks
 
     Friend Sub Remove(ByVal Book As Workbook)
         pBooks.Remove(Book)
-        Active = pBooks.LastOrDefault()
     End Sub
 
 End Class
