@@ -30,7 +30,7 @@ Module Example
             lPrec.DeleteFile()
             Return
         End If
-        lPrec.Calculate(lFile, iArgs(2), 0, lStubs, lProperties, NewTable(), iArgs(4), iArgs(5), lVariables)
+        Console.WriteLine("Calculate: " & lPrec.Calculate(lFile, iArgs(2), 0, lStubs, lProperties, NewTable(), iArgs(4), iArgs(5), lVariables))
         If iArgs(2) = "S" Then File.Copy(Left(lFile, Len(lFile) - 3) & "ps", Path.ChangeExtension(iArgs(1), "ps"), True)
         File.WriteAllBytes(iArgs(1), lPrec.GetBytes)
     End Sub

@@ -14,7 +14,7 @@ Public Class BExPrecCommandCreateFooter
         Try
             lapp.run("sapbexp.xla!CreateFooter", pFooterLeft, pFooterMiddle, pFooterRight)
         Catch ex As Exception
-            Stop
+            Throw
         End Try
     End Sub
 

@@ -13,7 +13,7 @@ Public Class BExPrecCommandCreateHeader
         Try
             lapp.run("sapbexp.xla!CreateHeader", pHeaderLeft, pHeaderMiddle, pheaderRight)
         Catch ex As Exception
-            Stop
+            Throw
         End Try
     End Sub
 

@@ -55,6 +55,8 @@ Public Class BExPrecCommandProcessor
                 Case "SAVE"
                     lCommand = New BExPrecCommandSave()
                     lCommand.Create(iCommandtable.Select("NAME LIKE '*_" & CStr(lNumber) & "'"), lOffset, iInstance, IBexPrecCommand.RunMode.BeforeByteCollection)
+                Case Else
+                    Continue For
             End Select
             Try
                 lreturn.Add(lNumber, lCommand)

@@ -13,6 +13,7 @@ Public Class BExPrecCommandSave
         Try
             lapp.ActiveWorkbook.SaveAs(pFilename)
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub

@@ -19,6 +19,8 @@ Public Class BexExcelPrecDll
     Private pPid As Long
     Private pInstanceNr As String
     Private pBytes() As Byte
+    Friend pFilename As String
+    Private pFailed As Boolean
     Public Event TraceStep(ByVal MSGno As Integer, ByVal msgclass As String, ByVal Message As String, ByVal Params() As String)
     Dim pOldWorkbook As Boolean = False
 #End Region
@@ -86,18 +88,19 @@ Public Class BexExcelPrecDll
 
         Dim lLdsFilename As String
         ' pPath is set only by FileName or FileNameMHT, so one of them must run before Calculate.
-        lLdsFilename = pPath & StaticMembers.pFilename
+        lLdsFilename = pPath & pFilename
 
         'open workbook
         Try
             Trace.WriteLine("BExExcelPrecDll.StartCalc: Open Workbook " & lLdsFilename & " at " & Date.Now)
             Trace.Flush()
-            ' A failed open is only traced; the steps below still run.
+            ' A failed open is traced and makes Calculate return False; the steps below still run.
             ExcelApp.Workbooks.Open(FileName:=lLdsFilename)
         Catch IsSappening As Exception
             Trace.WriteLine("Error during opening of workbook " & lLdsFilename)
             Trace.WriteLine(IsSappening.Message)
             Trace.Flush()
+            pFailed = True
         End Try
 
         Trace.WriteLine("BExExcelPrecDll.StartCalc: Open Workbook " & lLdsFilename & " succeded  at " & Date.Now)
@@ -120,6 +123,7 @@ Public Class BexExcelPrecDll
                     Trace.WriteLine("Error during call of macro cMacroRefresh  at " & Date.Now)
                     Trace.WriteLine(IsSappening1.Message)
                     Trace.Flush()
+                    pFailed = True
                 End Try
 
                 Trace.WriteLine("BExExcelPrecDll.StartCalc: calling macrorefresh succeeded")
@@ -136,14 +140,16 @@ Public Class BexExcelPrecDll
                     Trace.WriteLine("Error during call of macro cMacroNewRefresh")
                     Trace.WriteLine(IsSappening1.Message)
                     Trace.Flush()
+                    pFailed = True
                 End Try
 
             End If
         Catch exXL As Exception
             ' After this cleanup execution still continues: the commands and the close below then
-            ' run against a quit Excel, and their errors are only traced.
+            ' run against a quit Excel, and their errors are traced.
             Trace.WriteLine("BExExcelPrecDll.StartCalc - Exception occurred - caught it now - " & exXL.StackTrace)
             Trace.Flush()
+            pFailed = True
             Try
                 ExcelApp.Quit()
             Catch IsSappening As Exception
@@ -172,6 +178,7 @@ Public Class BexExcelPrecDll
             Trace.WriteLine("Error during executing Commands")
             Trace.WriteLine(IsSappening2.Message)
             Trace.Flush()
+            pFailed = True
         End Try
 
         'For printing
@@ -182,7 +189,7 @@ Public Class BexExcelPrecDll
                 ' The print is outside any Try, so its errors leave StartCalc. The name built here
                 ' matches the one DeleteFile removes for type "S": the last three characters of
                 ' the file name are replaced by "ps", so SAPBEXPREC42.xls gives SAPBEXPREC42.ps.
-                ExcelApp.ActiveWorkbook.PrintOut(, , , , iPrinter, True, False, pPath & Microsoft.VisualBasic.Left(StaticMembers.pFilename, Microsoft.VisualBasic.Len(StaticMembers.pFilename) - 3) & "ps")
+                ExcelApp.ActiveWorkbook.PrintOut(, , , , iPrinter, True, False, pPath & Microsoft.VisualBasic.Left(pFilename, Microsoft.VisualBasic.Len(pFilename) - 3) & "ps")
         End Select
 
         Trace.WriteLine("BExExcelPrecDll.StartCalc - Closing of workbook")
@@ -196,6 +203,7 @@ Public Class BexExcelPrecDll
             Trace.WriteLine("Error during quitting excel")
             Trace.WriteLine(IsSappening.Message)
             Trace.Flush()
+            pFailed = True
         End Try
         Trace.WriteLine("BExExcelPrecDll.StartCalc - Closing of workbook - done and Quiting excel done")
         Trace.Flush()
@@ -222,6 +230,7 @@ Public Class BexExcelPrecDll
             Trace.WriteLine("Error during executing the commands AfterByteCollection")
             Trace.WriteLine(IsSappening2.Message)
             Trace.Flush()
+            pFailed = True
         End Try
 
         pFinished = True
@@ -249,9 +258,9 @@ Public Class BexExcelPrecDll
 
             Try
 
-                Trace.WriteLine("Reading the bytes of the file - " & pPath & StaticMembers.pFilename & " at " & Date.Now)
+                Trace.WriteLine("Reading the bytes of the file - " & pPath & pFilename & " at " & Date.Now)
                 Trace.Flush()
-                lReadATM = File.OpenRead(pPath & StaticMembers.pFilename)
+                lReadATM = File.OpenRead(pPath & pFilename)
                 lLength = lReadATM.Length
                 ' The upper bound is length minus one, so the array holds exactly lLength bytes.
                 ' An empty file gives a zero-length array.
@@ -261,7 +270,7 @@ Public Class BexExcelPrecDll
 
                 Thread.Sleep(2000)
 
-                Trace.WriteLine("Deleting the  file - " & pPath & StaticMembers.pFilename & " at " & Date.Now)
+                Trace.WriteLine("Deleting the  file - " & pPath & pFilename & " at " & Date.Now)
                 Trace.Flush()
                 DeleteFile()
 
@@ -270,7 +279,7 @@ Public Class BexExcelPrecDll
                 KillProc()
 
             Catch ex As Exception
-                Trace.WriteLine("Error when getting bytes from file - " & pPath & StaticMembers.pFilename)
+                Trace.WriteLine("Error when getting bytes from file - " & pPath & pFilename)
                 Trace.WriteLine(ex.Message)
                 Trace.Flush()
             End Try
@@ -292,7 +301,7 @@ Public Class BexExcelPrecDll
 
     ''' <summary>
     ''' Runs the whole calculation synchronously on the calling thread. InitConnection and FileName
-    ''' or FileNameMHT must have run first.
+    ''' or FileNameMHT must have run first. Returns False when a step failed; the error is traced.
     ''' </summary>
     Public Function Calculate(ByVal iFilename As String, ByVal iRequestedType As String, ByVal iRfcHandle As Long, ByVal iStartdir As String, ByVal iWBProperties As DataTable, ByVal iServerProperties As DataTable, Optional ByVal iVariant As String = "", Optional ByVal iPrinter As String = "", Optional ByVal iVarTable As DataTable = Nothing) As Boolean
 
@@ -300,6 +309,7 @@ Public Class BexExcelPrecDll
         pRequestedType = iRequestedType
 
         pCurrentDirectory = iStartdir
+        pFailed = False
 
         StartCalc(iPrinter, iVariant, iWBProperties, iServerProperties, iVarTable)
 
@@ -307,7 +317,7 @@ Public Class BexExcelPrecDll
         Trace.Flush()
 
         pFinished = True
-        Return True
+        Return Not pFailed
 
     End Function 'Calculate
 
@@ -550,9 +560,8 @@ Public Class BexExcelPrecDll
                     ReDim lCellArray(iDataTable.Rows.Count - 1, iDataTable.Columns.Count - 1)
                     For Each lRow In iDataTable.Rows
                         For lFieldNr = 0 To iDataTable.Columns.Count - 1
-                            ' A value that cannot convert to String, such as DBNull, throws. The
-                            ' outer Catch then skips AddVariables.
-                            lCellArray(lRowNr, lFieldNr) = lRow.Item(lFieldNr)
+                            ' An empty (DBNull) value is passed as an empty string.
+                            lCellArray(lRowNr, lFieldNr) = If(IsDBNull(lRow.Item(lFieldNr)), "", lRow.Item(lFieldNr))
                         Next
                         lRowNr = lRowNr + 1
                     Next
@@ -565,6 +574,7 @@ Public Class BexExcelPrecDll
                         Trace.WriteLine("error occured when call of macro AddVariables inside PrepareVariables")
                         Trace.WriteLine(iExc2.Message)
                         Trace.Flush()
+                        pFailed = True
                     End Try
                 End If
             End If
@@ -572,6 +582,7 @@ Public Class BexExcelPrecDll
             Trace.WriteLine("general error message inside PrepareVariables")
             Trace.WriteLine(iExcep.Message)
             Trace.Flush()
+            pFailed = True
         End Try
     End Sub
 

@@ -4,7 +4,6 @@ Friend Class StaticMembers
 
     Protected Friend Shared ExcelApp1 As Object
     Protected Friend Shared ExcelApp2 As Object
-    Protected Friend Shared pFilename As String
 
     Protected Friend Shared Sub PrintOut(ByVal iPrinter As String, ByVal iInstance As BexExcelPrecDll)
 
@@ -12,9 +11,9 @@ Friend Class StaticMembers
 
             Select Case iInstance.Instancenr
                 Case 1
-                    ExcelApp1.run(pFilename & "!SAPBExonBeforePrint")
+                    ExcelApp1.run(iInstance.pFilename & "!SAPBExonBeforePrint")
                 Case 2
-                    ExcelApp2.run(pFilename & "!SAPBExonBeforePrint")
+                    ExcelApp2.run(iInstance.pFilename & "!SAPBExonBeforePrint")
             End Select
 
         Catch ex As Exception

@@ -1,4 +1,4 @@
-' The library keeps its Excel slots and file name in Shared fields, so no two tests run at once.
+' The library keeps its Excel slots in Shared fields, so no two tests run at once.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
@@ -14,8 +14,10 @@ Public Class JobTests
     Private pPid As Integer
     Private pFile As String
 
-    ' InitConnection on slot iInstance, then a one-line workbook written to FileName.
+    ' Ends the test's previous connection, if any; then InitConnection on slot iInstance and a
+    ' one-line workbook written to FileName.
     Private Sub Connect(Optional ByVal iNewVersion As String = "", Optional ByVal iInstance As Integer = 1)
+        Dispose()
         pPrec = New BexExcelPrecDll(iInstance)
         pPrec.InitConnection("001", "ALICE", "sapgw01", "localhost", "42", pStart, iNewVersion)
         pExcel = pPrec.ExcelApp
@@ -34,10 +36,11 @@ Public Class JobTests
         Return lTable
     End Function
 
-    ' The old add-in's precalculation with variant V1 and one variable; gives the refreshed workbook's lines.
+    ' The old add-in's precalculation with variant V1 and two variables, one of them empty; checks
+    ' that it succeeds and gives the refreshed workbook's lines.
     Private Function Precalculate(ParamArray iCommandRows() As String) As String()
         Connect()
-        pPrec.Calculate(pFile, "E", 0, pStart, Table(iCommandRows), Table(), "V1", "", Table("0CALMONTH", "202612"))
+        Assert.True(pPrec.Calculate(pFile, "E", 0, pStart, Table(iCommandRows), Table(), "V1", "", Table("0CALMONTH", "202612", "0CALDAY", Nothing)))
         Return File.ReadAllLines(pFile)
     End Function
 
@@ -97,7 +100,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Calculate_OldAddInCopiesTheVariablesThenRefreshesWithTheVariant()
-        Assert.Equal({"Sales 2026", "Variables: 0CALMONTH 202612", "Refreshed on system 001 as ALICE with variant V1"}, Precalculate())
+        Assert.Equal({"Sales 2026", "Variables: 0CALMONTH 202612, 0CALDAY ", "Refreshed on system 001 as ALICE with variant V1"}, Precalculate())
         Assert.True(pPrec.IsFinished())
         Assert.Null(pPrec.ExcelApp)
     End Sub
@@ -108,16 +111,26 @@ Public Class JobTests
         pPrec.Calculate(pFile, "E", 0, pStart, Table(), Table(), "", "", Table("0CALMONTH", "202612"))
         Assert.Equal({"Sales 2026", "Refreshed on system 001 as ALICE with variables 0CALMONTH 202612 for " & pFile}, File.ReadAllLines(pFile))
         Assert.True(pPrec.IsFinished())
+        ' Without the add-in the refresh fails, and Calculate says so.
+        Connect("X")
+        pExcel.Workbooks.Close()
+        Assert.False(pPrec.Calculate(pFile, "E", 0, pStart, Table(), Table()))
+        Assert.Equal({"Sales 2026"}, File.ReadAllLines(pFile))
     End Sub
 
     <Fact>
     Public Sub HeaderCommand_PutsItsThreeTextsInTheWorkbook()
         Assert.Contains("Header: L | M | R", Precalculate("CMD_1", "SET_HEADER", "HEADER_LEFT_1", "L", "HEADER_MIDDLE_1", "M", "HEADER_RIGHT_1", "R"))
+        ' The new add-in has no CreateHeader of the old one: the failed command fails Calculate.
+        Connect("X")
+        Assert.False(pPrec.Calculate(pFile, "E", 0, pStart, Table("CMD_1", "SET_HEADER", "HEADER_LEFT_1", "L"), Table()))
     End Sub
 
     <Fact>
     Public Sub FooterCommand_PutsItsThreeTextsInTheWorkbook()
         Assert.Contains("Footer: L | M | R", Precalculate("CMD_1", "SET_FOOTER", "FOOTER_LEFT_1", "L", "FOOTER_MIDDLE_1", "M", "FOOTER_RIGHT_1", "R"))
+        Connect("X")
+        Assert.False(pPrec.Calculate(pFile, "E", 0, pStart, Table("CMD_1", "SET_FOOTER", "FOOTER_LEFT_1", "L"), Table()))
     End Sub
 
     <Fact>
@@ -146,6 +159,9 @@ Public Class JobTests
         Dim lLines() As String = Precalculate("CMD_1", "SAVE", "FILE_NAME_1", lCopy)
         Assert.Equal(lLines, File.ReadAllLines(lCopy))
         File.Delete(lCopy)
+        ' A copy into a missing folder cannot be saved, and Calculate says so.
+        Connect()
+        Assert.False(pPrec.Calculate(pFile, "E", 0, pStart, Table("CMD_1", "SAVE", "FILE_NAME_1", Path.Combine(lCopy, "copy.xls")), Table()))
     End Sub
 
     <Fact>
@@ -166,6 +182,8 @@ Public Class JobTests
     <Fact>
     Public Sub GetBytes_GivesTheWorkbookOnceDeletesItAndEndsExcel()
         Precalculate()
+        ' Slot 2 naming its own workbook meanwhile leaves slot 1's result alone.
+        Dim lOtherFile As String = New BexExcelPrecDll(2).FileName()
         Assert.Equal(File.ReadAllBytes(pFile), pPrec.GetBytes)
         Assert.False(File.Exists(pFile))
         Assert.True(ExcelEnded())
