@@ -413,7 +413,8 @@ Public Class BexExcelPrecDll
     ''' A missing SHOWEXCEL registry value, or one that cannot convert to Boolean, keeps Excel
     ''' hidden. iNewVersion "X" selects BExAnalyzer.xla; any other value selects sapbexp.xla. The
     ''' add-in is opened from iStartuppath plus its file name, so the path needs a trailing
-    ''' separator.
+    ''' separator. Returns True once the add-in is open and its server launch macro has run; the
+    ''' macro's return code is not checked.
     ''' </summary>
     Public Function InitConnection(ByVal iSysno As String, ByVal iUser As String, ByVal iGWService As String, ByVal IGWHost As String, ByVal iSessionid As String, ByVal iStartuppath As String, ByVal iNewVersion As String) As Boolean
 
@@ -482,6 +483,7 @@ Public Class BexExcelPrecDll
                 ExcelApp2 = ExcelApp
         End Select
 
+        Return True
     End Function
 
     ''' <summary>
