@@ -20,6 +20,8 @@ Friend Class StaticMembers
         End Try
 
         Dim lPrinter As String = """" & Replace(iPrinter, """", "") & """"
+        Dim lDefault As String = """" & New System.Drawing.Printing.PrinterSettings().PrinterName & """"
+        Dim lConnected As Boolean = System.Drawing.Printing.PrinterSettings.InstalledPrinters.Cast(Of String).Contains(Replace(iPrinter, """", ""))
 
         Shell("rundll32 printui.dll,PrintUIEntry /in /n " & lPrinter & " /Q", AppWinStyle.MinimizedFocus, True)
         Shell("rundll32 printui.dll,PrintUIEntry /y /n " & lPrinter & " /Q", AppWinStyle.MinimizedFocus, True)
@@ -31,7 +33,8 @@ Friend Class StaticMembers
                 ExcelApp2.ActiveWorkbook.PrintOut()
         End Select
 
-        Shell("rundll32 printui.dll,PrintUIEntry /dn /n " & lPrinter & " /Q", AppWinStyle.MinimizedFocus, True)
+        Shell("rundll32 printui.dll,PrintUIEntry /y /n " & lDefault & " /Q", AppWinStyle.MinimizedFocus, True)
+        If Not lConnected Then Shell("rundll32 printui.dll,PrintUIEntry /dn /n " & lPrinter & " /Q", AppWinStyle.MinimizedFocus, True)
     End Sub
 
 End Class
